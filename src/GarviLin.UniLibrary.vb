@@ -201,7 +201,7 @@ Public Class PushNotification
 
     Public Sub SendEmailToUser(ByVal Fullname As String, ByVal Email As String, ByVal UserName As String, ByVal PassWord As String)
         Dim Body As String
-        Dim objpn As New UniSoftClient
+        Dim objpn As PushNotification = Me
         Dim Subject As String = "Cấp tài khoản sử dụng phần mềm Quản lý đào tạo UniSoft"
 
         Body = "Chào A/C " + Fullname + " <br>"
