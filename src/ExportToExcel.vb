@@ -119,7 +119,7 @@ Public Class ExportToExcel
                 If x_title.Value.GetType().FullName <> "System.Drawing.Bitmap" Then
                     ex_r.Value = x_title.Value
                 Else
-                    ex_r.Value(System.Reflection.Missing.Value) = CType(x_title.Value, System.Drawing.Bitmap)
+                    ws.Drawings.AddPicture("Title" & i, CType(x_title.Value, System.Drawing.Bitmap)).SetPosition(ex_ad.Start.Row - 1, 0, ex_ad.Start.Column - 1, 0)
                 End If
             Next
         Else
@@ -153,9 +153,9 @@ Public Class ExportToExcel
                     If Not OfficeXP Then
                         str_ = str_.Replace(vbCrLf, Chr(10))
                     End If
-                    ex_r.Value = x_title.Value
+                    ex_r.Value = str_
                 Else
-                    ex_r.Value(System.Reflection.Missing.Value) = CType(x_title.Value, System.Drawing.Bitmap)
+                    ws.Drawings.AddPicture("Title" & i, CType(x_title.Value, System.Drawing.Bitmap)).SetPosition(ex_ad.Start.Row - 1, 0, ex_ad.Start.Column - 1, 0)
                 End If
             Next
         Else
@@ -358,7 +358,7 @@ Public Class ExportToExcel
                 ' Only rewritten when hei_rate differs from 1, so rows otherwise keep Excel's
                 ' default height.
                 If hei_rate <> 1 Then
-                    For i As Integer = start_row + fg.Rows.Fixed To fg.Rows.Count - 1
+                    For i As Integer = start_row + fg.Rows.Fixed + 1 To fg.Rows.Count + start_row
                         ws.Row(i).Height = 15 * hei_rate
                     Next
                 End If
@@ -462,10 +462,10 @@ Public Class ExportToExcel
                                     ex_r = ws.Cells(r + start_row, index + start_col)
                                     ex_r.Value = grdVieew.Rows.Item(r).Cells.Item(col).EditedFormattedValue
 
-                                    If ex_r.Value.ToString = "FALSE" Then
+                                    If ex_r.Value.ToString.ToUpper = "FALSE" Then
                                         ex_r.Value = ""
                                     End If
-                                    If ex_r.Value.ToString = "TRUE" Then
+                                    If ex_r.Value.ToString.ToUpper = "TRUE" Then
                                         ex_r.Value = "X"
                                     End If
 
