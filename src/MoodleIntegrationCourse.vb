@@ -32,9 +32,8 @@ Public Class MoodleIntegrationCourse
     Public Function core_course_create_categories(ByVal urlHost As String, ByVal Token As String, ByVal shortname As String, ByVal fullname As String, ByVal categoryid As Integer, ByVal startdate As DateTime, ByVal enddate As DateTime) As DataTable
         Dim WR As New System.Net.WebClient
         Dim strUSer As User = New User
-        ' startdate and enddate are written as DateTime text in the current culture, not as
-        ' numbers.
-        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_categories&wstoken={0}&moodlewsrestformat=json&lang=vn&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, shortname, fullname, categoryid, startdate, enddate)
+        ' startdate and enddate are sent as whole seconds since 1970-01-01, as Moodle takes them.
+        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&lang=vn&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, shortname, fullname, categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
         Try
             With WR
                 .Headers("content-type") = "application/json"
@@ -71,7 +70,7 @@ Public Class MoodleIntegrationCourse
     Public Function core_course_create_courses(ByVal urlHost As String, ByVal Token As String, ByVal name As String, ByVal parent As Integer) As DataTable
         Dim WR As New System.Net.WebClient
         Dim strUSer As User = New User
-        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&categories[0][name]={1}&categories[0][parent]={2}", Token, name, parent)
+        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_categories&wstoken={0}&moodlewsrestformat=json&categories[0][name]={1}&categories[0][parent]={2}", Token, name, parent)
         Try
             With WR
                 .Headers("content-type") = "application/json"
