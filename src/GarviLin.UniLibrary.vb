@@ -14,6 +14,8 @@ Public Class PushNotification
     Private mMail_server_port As String = ""
     Private mMail_server_username As String = ""
     Private mMail_server_password As String = ""
+    ' The portal's base address: the PortalUrl appSettings key, else the suite's own portal.
+    Private Shared mPortal_url As String = If(System.Configuration.ConfigurationManager.AppSettings("PortalUrl"), "https://portal.example")
 
     Public Sub New()
 
@@ -37,7 +39,7 @@ Public Class PushNotification
 
         Dim webClient As New WebClient
         Dim byRemoteInfo As Byte()
-        Dim uri As New Uri("https://portal.example/PaymentFees/CheckMaDonViSuDung")
+        Dim uri As New Uri(mPortal_url & "/PaymentFees/CheckMaDonViSuDung")
 
         Try
             Dim byData As Byte()
@@ -74,7 +76,7 @@ Public Class PushNotification
 
         Dim webClient As New WebClient
         Dim byRemoteInfo As Byte()
-        Dim uri As New Uri("https://portal.example/PaymentFees/CheckConfirm")
+        Dim uri As New Uri(mPortal_url & "/PaymentFees/CheckConfirm")
 
         Try
             Dim byData As Byte()
@@ -111,7 +113,7 @@ Public Class PushNotification
 
         Dim webClient As New WebClient
         Dim byRemoteInfo As Byte()
-        Dim uri As New Uri("https://portal.example/PaymentFees/CheckConfirmGOV")
+        Dim uri As New Uri(mPortal_url & "/PaymentFees/CheckConfirmGOV")
 
         Try
             Dim byData As Byte()
@@ -154,7 +156,7 @@ Public Class PushNotification
         Dim webClient As New WebClient
         Dim byRemoteInfo As Byte()
         Dim mDt As New DataTable
-        Dim uri As New Uri("https://portal.example/PaymentFees/inquiryToVietinBank")
+        Dim uri As New Uri(mPortal_url & "/PaymentFees/inquiryToVietinBank")
 
         Try
             Dim byData As Byte()
@@ -233,7 +235,7 @@ Public Class PushNotification
     Public Function postDataSendLogNguoidung(ByVal log As LogNguoiDung) As Boolean
         Dim webClient As WebClient = New WebClient
         Dim byData As Byte()
-        Dim uri As New Uri("https://portal.example/Account/LogNguoiDung")
+        Dim uri As New Uri(mPortal_url & "/Account/LogNguoiDung")
         Try
             webClient.Headers("content-type") = "application/json"
             log.code_security = "YOUR_SECURITY_CODE"

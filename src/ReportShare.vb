@@ -6,7 +6,7 @@ Imports Newtonsoft.Json
 ''' instances.
 ''' </summary>
 Public Class ReportShare
-    Private Shared URL_API As String = "https://reports.example"
+    Private Shared URL_API As String = If(System.Configuration.ConfigurationManager.AppSettings("ReportShareUrl"), "https://reports.example")
     Private Shared token As String = ""
     Public Sub New()
         token = getToken(URL_API)

@@ -1,5 +1,6 @@
 ' Stand-in for the outside services GarviLin.UniLibrary calls, which can't be had here: a Moodle
-' site's web services (MoodleSite). One HttpListener on 127.0.0.1 serves them, from data files
+' site's web services (MoodleSite) and the suite's own portal, notification, message and
+' report-sharing web API (PortalSite). One HttpListener on 127.0.0.1 serves them, from data files
 ' loaded at start and kept in memory.
 ' Run on its own: mono ServiceStandIn.exe PORT   (data files are read from the program's folder)
 Imports System.Net
@@ -8,10 +9,12 @@ Public Class StandInServer
     Private ReadOnly mListener As New HttpListener
     Public ReadOnly Property Url As String
     Public ReadOnly Property Moodle As MoodleSite
+    Public ReadOnly Property Portal As PortalSite
 
     Public Sub New(ByVal port As Integer, ByVal dataFolder As String)
         Url = "http://127.0.0.1:" & port
         Moodle = New MoodleSite(IO.Path.Combine(dataFolder, "moodle.json"))
+        Portal = New PortalSite(IO.Path.Combine(dataFolder, "portal.json"))
         mListener.Prefixes.Add(Url & "/")
     End Sub
 
@@ -57,13 +60,18 @@ Public Class StandInServer
         Dim status = 200
         Dim reply As String
         SyncLock Me
-            Select Case request.Url.AbsolutePath
-                Case "/login/token.php" : reply = Moodle.Login(query)
-                Case "/webservice/rest/server.php" : reply = Moodle.Execute(query)
-                Case Else
-                    status = 404
-                    reply = "Not found"
-            End Select
+            Try
+                Select Case request.Url.AbsolutePath
+                    Case "/login/token.php" : reply = Moodle.Login(query)
+                    Case "/webservice/rest/server.php" : reply = Moodle.Execute(query)
+                    Case Else
+                        reply = If(Portal.Handle(request.Url.AbsolutePath, request.Headers("Authorization"), body, status), "Not found")
+                        If reply = "Not found" Then status = 404
+                End Select
+            Catch ex As Exception
+                status = 400
+                reply = ex.Message
+            End Try
         End SyncLock
         Dim bytes = Text.Encoding.UTF8.GetBytes(reply)
         context.Response.StatusCode = status
