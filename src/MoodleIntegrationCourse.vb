@@ -33,7 +33,7 @@ Public Class MoodleIntegrationCourse
         Dim WR As New System.Net.WebClient
         Dim strUSer As User = New User
         ' startdate and enddate are sent as whole seconds since 1970-01-01, as Moodle takes them.
-        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&lang=vn&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, shortname, fullname, categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
+        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, shortname, fullname, categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
         Try
             With WR
                 .Headers("content-type") = "application/json"
@@ -236,12 +236,12 @@ Public Class MoodleIntegrationReport
                         If dtSinhVien.DefaultView.Count > 0 Then
                             For Each n As Gradeitems In m.gradeitems
                                 If n.itemtype = "manual" Then
-                                    dtSinhVien.DefaultView(0)("DiemTP" & n.id.ToString) = n.graderaw
+                                    dtSinhVien.DefaultView(0)("DiemTP" & n.id.ToString) = If(n.graderaw, DBNull.Value)
                                 Else
                                     ' Every item that is not manual writes into TongDiem, so when
                                     ' there are several, the last one in the list is the value
                                     ' kept.
-                                    dtSinhVien.DefaultView(0)("TongDiem") = n.graderaw
+                                    dtSinhVien.DefaultView(0)("TongDiem") = If(n.graderaw, DBNull.Value)
                                 End If
                             Next
                         End If

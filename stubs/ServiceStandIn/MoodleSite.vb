@@ -27,6 +27,16 @@ Public Class MoodleSite
     Public ReadOnly Property State As JObject
     Private ReadOnly mTokens As New Dictionary(Of String, String)
 
+    ''' <summary>The top-level parameters each function takes; Moodle refuses any other key.</summary>
+    Private Shared ReadOnly mParameters As New Dictionary(Of String, String()) From {
+        {"core_user_create_users", {"users"}}, {"core_user_get_users_by_field", {"field", "values"}},
+        {"core_user_delete_users", {"userids"}}, {"core_role_assign_roles", {"assignments"}},
+        {"core_cohort_create_cohorts", {"cohorts"}}, {"core_cohort_add_cohort_members", {"members"}},
+        {"core_course_get_categories", {"criteria", "addsubcategories"}}, {"core_course_create_categories", {"categories"}},
+        {"core_course_create_courses", {"courses"}}, {"core_course_get_courses_by_field", {"field", "value"}},
+        {"core_course_delete_courses", {"courseids"}}, {"enrol_manual_enrol_users", {"enrolments"}},
+        {"enrol_manual_unenrol_users", {"enrolments"}}, {"gradereport_user_get_grade_items", {"courseid", "userid", "groupid"}}}
+
     Public Sub New(ByVal dataFile As String)
         State = JObject.Parse(IO.File.ReadAllText(dataFile))
     End Sub
@@ -44,6 +54,12 @@ Public Class MoodleSite
     Public Function Execute(ByVal p As Dictionary(Of String, String)) As String
         Try
             If Not mTokens.ContainsKey(Param(p, "wstoken")) Then Throw New MoodleError("moodle_exception", "invalidtoken", "Invalid token - token not found")
+            Dim taken As String() = Nothing
+            If mParameters.TryGetValue(Param(p, "wsfunction"), taken) Then
+                Dim unexpected = p.Keys.Select(Function(k) k.Split("["c)(0)).Distinct().Where(Function(k) Not taken.Contains(k) AndAlso
+                    Not {"wstoken", "wsfunction", "moodlewsrestformat"}.Contains(k) AndAlso Not k.StartsWith("moodlewssetting")).ToList()
+                If unexpected.Count > 0 Then Throw MoodleError.Invalid("Unexpected keys (" & String.Join(", ", unexpected) & ") detected in parameter array.")
+            End If
             Dim result As JToken
             Select Case Param(p, "wsfunction")
                 Case "core_user_create_users" : result = CreateUsers(p)
@@ -252,7 +268,8 @@ Public Class MoodleSite
 #Region "Grades"
     ''' <summary>
     ''' One usergrades entry per enrolled user. The course total is worked out as Moodle's default
-    ''' (natural) aggregation does it: the sum of the user's grades in the course's other items.
+    ''' (natural) aggregation does it: the sum of the user's grades in the course's other items, null
+    ''' when the user has none.
     ''' </summary>
     Private Function GradeItems(ByVal p As Dictionary(Of String, String)) As JObject
         Dim courseid = ToInt(Required(p, "courseid"), "courseid")
@@ -266,7 +283,8 @@ Public Class MoodleSite
             For Each item In items
                 Dim grade As Double? = Nothing
                 If item.Value(Of String)("itemtype") = "course" Then
-                    grade = items.Where(Function(i) i.Value(Of String)("itemtype") <> "course").Sum(Function(i) GradeOf(i, user))
+                    Dim given = items.Where(Function(i) i.Value(Of String)("itemtype") <> "course").Select(Function(i) GradeOf(i, user)).Where(Function(g) g.HasValue).ToList()
+                    If given.Count > 0 Then grade = given.Sum()
                 Else
                     grade = GradeOf(item, user)
                 End If

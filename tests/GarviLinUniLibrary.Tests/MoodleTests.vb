@@ -95,10 +95,12 @@ Public Class MoodleTests
         students.Columns.Add("Ho_ten")
         students.Rows.Add(4, "Trần Thị Bình")
         students.Rows.Add(3, "Nguyễn Văn An")
+        students.Rows.Add(5, "Lê Văn Cường")
         Dim items As List(Of Gradeitems) = Nothing
         Dim dt = New MoodleIntegrationReport().gradereport_user_get_grade_items(Server.Url, token, "2", students, items)
         Assert.Equal({6.0, 9.5, 15.5}, {dt.Rows(0)("DiemTP11"), dt.Rows(0)("DiemTP12"), dt.Rows(0)("TongDiem")})
         Assert.Equal({7.5, 8.0, 15.5}, {dt.Rows(1)("DiemTP11"), dt.Rows(1)("DiemTP12"), dt.Rows(1)("TongDiem")})
+        Assert.Equal({5.0, DBNull.Value, 5.0}, {dt.Rows(2)("DiemTP11"), dt.Rows(2)("DiemTP12"), dt.Rows(2)("TongDiem")})
         Assert.Equal({"Giữa kỳ", "Cuối kỳ", Nothing}, items.Select(Function(i) i.itemname).ToArray())
         Assert.Equal("", dt.DefaultView.RowFilter)
 
