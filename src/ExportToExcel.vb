@@ -604,7 +604,7 @@ Public Class ExportToExcel
                     ws = ExcelPackage.Workbook.Worksheets(SheetName)
                 End Try
 
-                dt = WorksheetToDataTable(ws, True)
+                dt = WorksheetToDataTable(ws, True, rowStart)
                 ExcelPackage.Dispose()
             End Using
         Catch ex As Exception
@@ -616,7 +616,7 @@ Public Class ExportToExcel
     ''' Every column is typed String and filled from Text, the cell's displayed text, so formats
     ''' such as dates arrive already rendered.
     ''' </summary>
-    Private Function WorksheetToDataTable(ByVal ws As OfficeOpenXml.ExcelWorksheet, ByVal hasHeader As Boolean) As DataTable
+    Private Function WorksheetToDataTable(ByVal ws As OfficeOpenXml.ExcelWorksheet, ByVal hasHeader As Boolean, ByVal rowStart As Integer) As DataTable
         Dim dt As New DataTable(ws.Name)
         Try
             ' An empty sheet has no Dimension, and the result is a table with no columns or rows.
@@ -624,12 +624,12 @@ Public Class ExportToExcel
                 Dim totalCols As Integer = ws.Dimension.End.Column
                 Dim totalRows As Integer = ws.Dimension.End.Row
 
-                Dim startRow As Integer = If(hasHeader, 2, 1)
+                Dim startRow As Integer = If(hasHeader, rowStart + 1, rowStart)
                 Dim ExcelRange As ExcelRange
                 Dim ws_row As DataRow
                 Dim COLUMNA_NAME As String
-                For Each firstRowCell As ExcelRangeBase In ws.Cells(1, 1, 1, totalCols)
-                    ' With a header, row 1 supplies the names. A blank name gets the DataTable
+                For Each firstRowCell As ExcelRangeBase In ws.Cells(rowStart, 1, rowStart, totalCols)
+                    ' With a header, row rowStart supplies the names. A blank name gets the DataTable
                     ' default ("Column1" and so on), and a repeated name makes Columns.Add throw.
                     ' Without a header, columns are named by position, for example "Column 3".
                     COLUMNA_NAME = If(hasHeader, firstRowCell.Text, String.Format("Column {0}", firstRowCell.Start.Column))

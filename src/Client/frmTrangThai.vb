@@ -29,6 +29,7 @@ Public Class frmTrangThai
         pbMaster.Value = master
         pbSlave.Value = slave
         lblTrangThai.Text = caption
+        lblTrangThai.Update()
         Refresh()
     End Sub
 End Class

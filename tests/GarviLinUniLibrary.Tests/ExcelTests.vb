@@ -57,6 +57,9 @@ Public Class ExcelTests
             Assert.Equal({"A1:E1", "A2:E2"}, ws.MergedCells.Cast(Of String).ToArray())
             Assert.Equal("DANH SÁCH SINH VIÊN", ws.Cells("A1").Text)
         End Using
+        Dim titled = New ExportToExcel().GetDataTable(path, "dgvSinhVien", 4)
+        Assert.Equal({"Mã SV", "Số TC", "Học phí", "Ngày sinh", "Đã nộp"}, titled.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray())
+        Assert.Equal({"SV01", "SV02"}, titled.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString()).ToArray())
 
         Call New ExportToExcel().ExportFromDataGridViewToExcel(grid, Nothing, 1, FileName1:=path, ExportField:=True)
         Dim dt = New ExportToExcel().GetDataTable(path, "dgvSinhVien", 1)

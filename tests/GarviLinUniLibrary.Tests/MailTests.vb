@@ -8,7 +8,6 @@ Public Class MailServer
     Private ReadOnly mProcess As Process
 
     Public Sub New()
-        IO.Directory.CreateDirectory(Folder)
         mProcess = Process.Start(New ProcessStartInfo("/usr/bin/python3", String.Join(" ", IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mailserver.py"), Port, Folder, "mailer", "Secret#1")) With {.UseShellExecute = False})
         Dim waited = Stopwatch.StartNew()
         While waited.ElapsedMilliseconds < 20000
