@@ -335,8 +335,8 @@ Public Class ExportToExcel
                 ex_r.Style.Border.Top.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Left.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Right.Style = ExcelBorderStyle.Thin
-                ex_r.Style.Font.Name = "Times New Roman"
-                ex_r.Style.Font.Size = 12
+                ex_r.Style.Font.Name = font_name
+                ex_r.Style.Font.Size = font_size
                 ex_r.Style.Font.Bold = True
                 ex_r.Style.WrapText = True
                 ex_r.Style.Fill.PatternType = ExcelFillStyle.Solid
@@ -349,8 +349,8 @@ Public Class ExportToExcel
                 ex_r.Style.Border.Top.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Left.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Right.Style = ExcelBorderStyle.Thin
-                ex_r.Style.Font.Name = "Times New Roman"
-                ex_r.Style.Font.Size = 12
+                ex_r.Style.Font.Name = font_name
+                ex_r.Style.Font.Size = font_size
                 ex_r.Style.Fill.PatternType = ExcelFillStyle.Solid
                 ex_r.Style.Fill.BackgroundColor.SetColor(Color.White)
                 ex_r.Style.VerticalAlignment = ExcelVerticalAlignment.Center
@@ -517,8 +517,8 @@ Public Class ExportToExcel
                 ex_r.Style.Border.Top.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Left.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Right.Style = ExcelBorderStyle.Thin
-                ex_r.Style.Font.Name = "Times New Roman"
-                ex_r.Style.Font.Size = 12
+                ex_r.Style.Font.Name = font_name
+                ex_r.Style.Font.Size = font_size
                 ex_r.Style.Font.Bold = True
                 ex_r.Style.WrapText = True
                 ex_r.Style.Fill.PatternType = ExcelFillStyle.Solid
@@ -531,8 +531,8 @@ Public Class ExportToExcel
                 ex_r.Style.Border.Top.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Left.Style = ExcelBorderStyle.Thin
                 ex_r.Style.Border.Right.Style = ExcelBorderStyle.Thin
-                ex_r.Style.Font.Name = "Times New Roman"
-                ex_r.Style.Font.Size = 12
+                ex_r.Style.Font.Name = font_name
+                ex_r.Style.Font.Size = font_size
                 ex_r.Style.WrapText = True
                 ex_r.Style.Fill.PatternType = ExcelFillStyle.Solid
                 ex_r.Style.Fill.BackgroundColor.SetColor(Color.White)

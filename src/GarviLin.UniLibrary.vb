@@ -197,6 +197,8 @@ Public Class PushNotification
                 Return mDt
             End If
         Catch ex As Exception
+            status_code = ""
+            status_message = ex.Message
             Return mDt
         End Try
     End Function
@@ -301,7 +303,10 @@ Public Class PushNotification
         ' Set the Method property of the request to POST.
         request.Method = "POST"
         ' Set the ContentType property of the WebRequest.
-        request.ContentType = "application/x-www-form-urlencoded"
+        request.ContentType = "application/json"
+        ' The signature and its timestamp go in headers, for the server to check the sender.
+        request.Headers("signature") = signature
+        request.Headers("timestamp") = T.ToString()
         ' Set the ContentLength property of the WebRequest.
         request.ContentLength = postData.Length
         ' Get the request stream.
@@ -369,6 +374,9 @@ Public Class PushNotification
         Catch exp As Exception
             ' Gửi mail bị lỗi
             Return False
+        Finally
+            message.Dispose()
+            smtp.Dispose()
         End Try
     End Function
     Public Shared Function GetHash(ByVal theInput As String) As String

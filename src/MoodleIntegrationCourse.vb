@@ -33,7 +33,7 @@ Public Class MoodleIntegrationCourse
         Dim WR As New System.Net.WebClient
         Dim strUSer As User = New User
         ' startdate and enddate are sent as whole seconds since 1970-01-01, as Moodle takes them.
-        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, shortname, fullname, categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
+        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, MoodleIntegrationUser.EncodeQueryValue(shortname), MoodleIntegrationUser.EncodeQueryValue(fullname), categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
         Try
             With WR
                 .Headers("content-type") = "application/json"
@@ -70,7 +70,7 @@ Public Class MoodleIntegrationCourse
     Public Function core_course_create_courses(ByVal urlHost As String, ByVal Token As String, ByVal name As String, ByVal parent As Integer) As DataTable
         Dim WR As New System.Net.WebClient
         Dim strUSer As User = New User
-        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_categories&wstoken={0}&moodlewsrestformat=json&categories[0][name]={1}&categories[0][parent]={2}", Token, name, parent)
+        Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_categories&wstoken={0}&moodlewsrestformat=json&categories[0][name]={1}&categories[0][parent]={2}", Token, MoodleIntegrationUser.EncodeQueryValue(name), parent)
         Try
             With WR
                 .Headers("content-type") = "application/json"
@@ -99,7 +99,7 @@ Public Class MoodleIntegrationCourse
                 ' JObject.Parse needs a JSON object. If courses is missing from the response, the
                 ' For Each below meets Nothing, throws, and the method returns Nothing.
                 Dim o As JObject = JObject.Parse(strResponse)
-                Dim ss As String = o.ToString.Replace("""", "'")
+                Dim ss As String = o.ToString
                 Dim objSON = JsonConvert.DeserializeObject(Of objSON)(ss)
                 Dim dttable As New DataTable
                 dttable.Columns.Add("ID", GetType(Integer))
@@ -189,7 +189,7 @@ Public Class MoodleIntegrationReport
 
     ''' <summary>
     ''' Adds grade columns to dtSinhVien and fills them per student. The same table comes back on
-    ''' success and on failure.
+    ''' success; on failure its filter is cleared and Nothing comes back.
     ''' </summary>
     Public Function gradereport_user_get_grade_items(ByVal urlHost As String, ByVal Token As String, ByVal courseid As String, ByRef dtSinhVien As DataTable, ByRef DiemTP As List(Of Gradeitems)) As DataTable
         Dim WR As New System.Net.WebClient
@@ -207,13 +207,11 @@ Public Class MoodleIntegrationReport
 
                     Dim jsonSetting As JsonSerializerSettings = New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.Ignore, .NullValueHandling = NullValueHandling.Ignore, .MissingMemberHandling = MissingMemberHandling.Ignore}
                     Dim o As JObject = JObject.Parse(strResponse)
-                    ' Json.NET's reader accepts single-quoted names and strings, so the swapped
-                    ' text still deserialises.
-                    Dim ss As String = o.ToString.Replace("""", "'")
+                    Dim ss As String = o.ToString
                     Dim objSON = JsonConvert.DeserializeObject(Of ListUsergrades)(ss)
                     ' The DiemTP columns come only from the first user's grade items. If a later
                     ' user has a manual item id that is not among them, the assignment throws and
-                    ' the catch returns the table partly filled.
+                    ' the method returns Nothing, the table left partly filled.
                     If objSON.usergrades.Count > 0 Then
                         ' DiemTP is ByRef and gets the first user's items. When usergrades is
                         ' empty, the caller's list is left as passed and no columns are added.
@@ -250,15 +248,15 @@ Public Class MoodleIntegrationReport
             End If
             ' Clearing the filter matters because RowFilter stays on the table's shared
             ' DefaultView. Without this, the caller's default view would show only the last
-            ' student matched. The catch path skips this line, so after a failure the view is
-            ' still filtered.
+            ' student matched.
             dtSinhVien.DefaultView.RowFilter = ""
             ' Filled values are marked unchanged, so a later adapter update will not treat them as
             ' edits.
             dtSinhVien.AcceptChanges()
             Return dtSinhVien
         Catch ex As Exception
-            Return dtSinhVien
+            dtSinhVien.DefaultView.RowFilter = ""
+            Return Nothing
         End Try
     End Function
 End Class

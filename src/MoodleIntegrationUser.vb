@@ -6,7 +6,7 @@ Public Class MoodleIntegrationUser
     ''' Nothing becomes an empty string because Uri.EscapeDataString throws on Nothing; the
     ''' parameter is still sent, just empty.
     ''' </summary>
-    Private Shared Function EncodeQueryValue(value As String) As String
+    Friend Shared Function EncodeQueryValue(value As String) As String
         If value Is Nothing Then
             Return ""
         End If
@@ -108,9 +108,9 @@ Public Class MoodleIntegrationUser
         Dim UrlUser As String
         Dim client As New WebClient()
         Dim result As User = New User()
-        ' The context level and instance id are fixed, so only the role and user vary between
-        ' calls.
-        UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_role_assign_roles&moodlewsrestformat=json&wstoken={0}&assignments[0][roleid]={1}&assignments[0][userid]={2}&assignments[0][contextlevel]=user&assignments[0][instanceid]=1", EncodeQueryValue(Token), roleid, userid)
+        ' The role is always assigned at system level (instance id 0), so only the role and user
+        ' vary between calls.
+        UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_role_assign_roles&moodlewsrestformat=json&wstoken={0}&assignments[0][roleid]={1}&assignments[0][userid]={2}&assignments[0][contextlevel]=system&assignments[0][instanceid]=0", EncodeQueryValue(Token), roleid, userid)
         Try
             Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
             hdr("content-type") = "application/json"
@@ -125,10 +125,10 @@ Public Class MoodleIntegrationUser
                 End If
             Else
                 Dim singleUser As User = JsonConvert.DeserializeObject(Of User)(StrResult)
-                result = singleUser
+                result = If(singleUser, result)
             End If
             ' The same parsing as core_user_create_users applies, so a blank User may hold only a
-            ' message.
+            ' message. Moodle's reply on success is null, which leaves the blank User.
             Return result
         Catch ex As Exception
             result.message = ex.Message
@@ -235,11 +235,12 @@ Public Class MoodleIntegrationUser
     Public Function getToken(urlHost As String, UserName As String, password As String) As String
         Dim url As String
         Dim client As New WebClient()
-        url = String.Format(urlHost & "/login/token.php?username={0}&password={1}&service=moodle_mobile_app&moodlewsrestformat=json", EncodeQueryValue(UserName), EncodeQueryValue(password))
+        url = urlHost & "/login/token.php?service=moodle_mobile_app&moodlewsrestformat=json"
         Try
             Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
-            Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
+            hdr("content-type") = "application/x-www-form-urlencoded"
+            ' The user name and password travel in the form body, not in the logged URL.
+            Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(String.Format("username={0}&password={1}", EncodeQueryValue(UserName), EncodeQueryValue(password)))
             Dim DataResult As Byte()
             DataResult = client.UploadData(url, "post", dataToUpload)
             Dim StrResult As String = System.Text.Encoding.UTF8.GetString(DataResult)

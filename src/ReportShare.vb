@@ -111,14 +111,15 @@ Public Class ReportShare
     End Function
     ''' <summary>
     ''' The raw response text is returned unparsed and used verbatim as the Authorization header.
+    ''' The account is the ReportShareUserName and ReportSharePassword appSettings keys.
     ''' </summary>
     Public Function getToken(url As String) As String
 
 
         Dim client = New WebClient()
         Dim model As New Dictionary(Of String, Object)
-        model.Add("UserName", "report.user")
-        model.Add("UserPassword", "YOUR_PASSWORD")
+        model.Add("UserName", System.Configuration.ConfigurationManager.AppSettings("ReportShareUserName"))
+        model.Add("UserPassword", System.Configuration.ConfigurationManager.AppSettings("ReportSharePassword"))
         Try
             client.Headers("content-type") = "application/json"
             Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(model, Newtonsoft.Json.Formatting.Indented))

@@ -13,7 +13,7 @@ Public Class PortalSite
     End Sub
 
     ''' <summary>The reply's status code and text, or Nothing when the path isn't the portal's.</summary>
-    Public Function Handle(ByVal path As String, ByVal authorization As String, ByVal body As String, ByRef status As Integer) As String
+    Public Function Handle(ByVal path As String, ByVal headers As Specialized.NameValueCollection, ByVal body As String, ByRef status As Integer) As String
         If path = "/Account/LoginToken" Then
             Dim login = JObject.Parse(body)
             If Not State("accounts").Any(Function(a) a("UserName").Equals(login("UserName")) AndAlso a("UserPassword").Equals(login("UserPassword"))) Then
@@ -39,11 +39,17 @@ Public Class PortalSite
                     Case Else : Return Inquiry(order)
                 End Select
             Case "/Notify"
+                ' A JSON body signed with the MD5 hex of the shared key and the timestamp header.
+                Dim signed = MD5Hex(State.Value(Of String)("notifyKey") & headers("timestamp"))
+                If Not (headers("Content-Type") & "").StartsWith("application/json") OrElse headers("signature") <> signed Then
+                    status = 401
+                    Return "Unsigned or not JSON"
+                End If
                 Keep("Notify", New JArray(JObject.Parse(body)))
                 Return New JObject From {{"success", True}, {"received", New JArray(JObject.Parse(body).Properties().Select(Function(pr) pr.Name))}}.ToString(Formatting.None)
         End Select
         If Not path.StartsWith("/Push/") AndAlso Not path.StartsWith("/TinNhan/") AndAlso Not path.StartsWith("/ReportShare/") Then Return Nothing
-        If Not mTokens.Contains((authorization & "").Replace("Bearer ", "")) Then
+        If Not mTokens.Contains((headers("Authorization") & "").Replace("Bearer ", "")) Then
             status = 401
             Return "Unauthorized"
         End If
@@ -72,6 +78,12 @@ Public Class PortalSite
             Received(name).Add(item)
         Next
         Return "true"
+    End Function
+
+    Private Shared Function MD5Hex(ByVal value As String) As String
+        Using hash = Security.Cryptography.MD5.Create()
+            Return BitConverter.ToString(hash.ComputeHash(Text.Encoding.UTF8.GetBytes(value))).Replace("-", "")
+        End Using
     End Function
 
     Private Function Units() As IEnumerable(Of JObject)

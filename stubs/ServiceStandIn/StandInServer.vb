@@ -10,6 +10,8 @@ Public Class StandInServer
     Public ReadOnly Property Url As String
     Public ReadOnly Property Moodle As MoodleSite
     Public ReadOnly Property Portal As PortalSite
+    ''' <summary>Each request's path and query, as a web server's access log keeps them.</summary>
+    Public ReadOnly Property Requests As New Concurrent.ConcurrentQueue(Of String)
 
     Public Sub New(ByVal port As Integer, ByVal dataFolder As String)
         Url = "http://127.0.0.1:" & port
@@ -51,6 +53,7 @@ Public Class StandInServer
             body = reader.ReadToEnd()
         End Using
         Dim raw = request.RawUrl
+        Requests.Enqueue(raw)
         Dim query = ParseForm(If(raw.Contains("?"), raw.Substring(raw.IndexOf("?"c) + 1), ""))
         If (request.ContentType & "").StartsWith("application/x-www-form-urlencoded") Then
             For Each pair In ParseForm(body)
@@ -65,7 +68,7 @@ Public Class StandInServer
                     Case "/login/token.php" : reply = Moodle.Login(query)
                     Case "/webservice/rest/server.php" : reply = Moodle.Execute(query)
                     Case Else
-                        reply = If(Portal.Handle(request.Url.AbsolutePath, request.Headers("Authorization"), body, status), "Not found")
+                        reply = If(Portal.Handle(request.Url.AbsolutePath, request.Headers, body, status), "Not found")
                         If reply = "Not found" Then status = 404
                 End Select
             Catch ex As Exception

@@ -12,6 +12,7 @@ Public Class MoodleTests
     Public Sub GetTokenSignsInAndRefusesAWrongPassword()
         Assert.Matches("^[0-9a-f]{32}$", MoodleToken())
         Assert.Equal("", mUsers.getToken(Server.Url, "wsadmin", "wrong"))
+        Assert.DoesNotContain(Server.Requests, Function(r) r.Contains("Moodle%402024"))
     End Sub
 
     <Fact>
@@ -45,8 +46,9 @@ Public Class MoodleTests
     <Fact>
     Public Sub RolesAndCohortsAreAssigned()
         Dim token = MoodleToken()
-        Assert.Null(mUsers.core_role_assign_roles(Server.Url, token, 5, 3))
-        Assert.Contains(Rows("roleassignments"), Function(a) a.Value(Of Integer)("userid") = 5 AndAlso a.Value(Of Integer)("roleid") = 3)
+        Dim assigned = mUsers.core_role_assign_roles(Server.Url, token, 5, 1)
+        Assert.Equal({0, ""}, {assigned.id, assigned.message})
+        Assert.Contains(Rows("roleassignments"), Function(a) a.Value(Of Integer)("userid") = 5 AndAlso a.Value(Of Integer)("roleid") = 1 AndAlso a.Value(Of String)("contextlevel") = "system")
         Assert.Equal("Can't find data record in database table role.", mUsers.core_role_assign_roles(Server.Url, token, 5, 99).message)
 
         Dim cohort = JArray.Parse(mUsers.core_cohort_create_cohorts(Server.Url, token, "K65", "Khóa 65", "Sinh viên khóa 65"))
@@ -60,15 +62,15 @@ Public Class MoodleTests
     Public Sub CategoriesAndCoursesAreCreatedListedAndDeleted()
         Dim token = MoodleToken()
         Assert.Contains(mCourses.core_course_get_categories(Server.Url, token).Rows.Cast(Of DataRow), Function(r) r("name").ToString() = "Khoa Công nghệ thông tin")
-        Dim category = mCourses.core_course_create_courses(Server.Url, token, "KhoaKT", 1)
+        Dim category = mCourses.core_course_create_courses(Server.Url, token, "Khoa KT & QT", 1)
         Dim categoryId = CInt(category.Rows(0)("id"))
-        Assert.Equal("KhoaKT", category.Rows(0)("name"))
+        Assert.Equal("Khoa KT & QT", category.Rows(0)("name"))
         Dim start = New DateTime(2025, 9, 1)
-        Dim ids = {"KT1", "KT2"}.Select(Function(s) CInt(mCourses.core_course_create_categories(Server.Url, token, s, "Kinh_te_" & s, categoryId, start, start.AddMonths(4)).Rows(0)("id"))).ToArray()
+        Dim ids = {"KT1", "KT2"}.Select(Function(s) CInt(mCourses.core_course_create_categories(Server.Url, token, s, "Kinh tế & 'QT' " & s, categoryId, start, start.AddMonths(4)).Rows(0)("id"))).ToArray()
         Assert.Equal(1756684800L, Rows("courses").Single(Function(c) c.Value(Of Integer)("id") = ids(0)).Value(Of Long)("startdate"))
         Dim listed = mCourses.core_course_get_courses_by_field(Server.Url, token, categoryId.ToString())
         Assert.Equal(ids, listed.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("ID"))).ToArray())
-        Assert.Equal("Kinh_te_KT2", listed.Rows(1)("fullname"))
+        Assert.Equal("Kinh tế & 'QT' KT2", listed.Rows(1)("fullname"))
         Assert.Equal("{""warnings"":[]}", mCourses.core_course_delete_courses(Server.Url, token, ids(0)))
         Assert.Equal(1, mCourses.core_course_get_courses_by_field(Server.Url, token, categoryId.ToString()).Rows.Count)
         Assert.Contains("unknowncourseidnumber", mCourses.core_course_delete_courses(Server.Url, token, ids(0)))
@@ -95,7 +97,7 @@ Public Class MoodleTests
         students.Columns.Add("Ho_ten")
         students.Rows.Add(4, "Trần Thị Bình")
         students.Rows.Add(3, "Nguyễn Văn An")
-        students.Rows.Add(5, "Lê Văn Cường")
+        students.Rows.Add(5, "Niê H'Hen")
         Dim items As List(Of Gradeitems) = Nothing
         Dim dt = New MoodleIntegrationReport().gradereport_user_get_grade_items(Server.Url, token, "2", students, items)
         Assert.Equal({6.0, 9.5, 15.5}, {dt.Rows(0)("DiemTP11"), dt.Rows(0)("DiemTP12"), dt.Rows(0)("TongDiem")})
@@ -103,6 +105,7 @@ Public Class MoodleTests
         Assert.Equal({5.0, DBNull.Value, 5.0}, {dt.Rows(2)("DiemTP11"), dt.Rows(2)("DiemTP12"), dt.Rows(2)("TongDiem")})
         Assert.Equal({"Giữa kỳ", "Cuối kỳ", Nothing}, items.Select(Function(i) i.itemname).ToArray())
         Assert.Equal("", dt.DefaultView.RowFilter)
+        Assert.Null(New MoodleIntegrationReport().gradereport_user_get_grade_items(Server.Url, "badtoken", "2", students, items))
 
         Dim noId As New DataTable
         noId.Columns.Add("Ma_sv")
