@@ -97,7 +97,7 @@ Public Class ExportToExcel
     ''' </summary>
     Private Sub Write_title(ByRef ws As ExcelWorksheet, ByVal titles As ArrayList, Optional ByVal col As Integer = 0)
         If Not titles Is Nothing Then
-            Dim ex_adr1, ex_adr2 As Object
+            Dim ex_adr2 As Object
             Dim ex_r As ExcelRange
             Dim ex_ad As ExcelAddress
 
@@ -131,7 +131,7 @@ Public Class ExportToExcel
     ''' </summary>
     Private Sub Write_title_special(ByRef ws As ExcelWorksheet, ByVal titles As ArrayList, ByVal Tieu_de_chuc_danh1 As String, ByVal Tieu_de_chuc_danh2 As String)
         If Not titles Is Nothing Then
-            Dim ex_adr1, ex_adr2 As Object
+            Dim ex_adr2 As Object
             Dim ex_r As ExcelRange
             Dim ex_ad As ExcelAddress
 
@@ -193,15 +193,9 @@ Public Class ExportToExcel
                 Dim index As Integer
                 Dim r As Integer
                 Dim c As Integer
-                Dim j As Integer
                 Dim k As Integer
                 Dim len1 As Integer
-                Dim len2 As Integer
                 Dim col As Integer
-                Dim move_ As Byte
-                Dim k_title As Integer
-                Dim rowNumber As Integer
-                Dim colNumber As Integer
 
                 Dim rg_tempt As C1.Win.C1FlexGrid.CellRange
                 Dim ws As ExcelWorksheet = excelPack.Workbook.Worksheets.Add(fg.Name)
@@ -210,16 +204,15 @@ Public Class ExportToExcel
                 fr_tien_trinh_master.Master_Max = fg.Rows.Count
                 fr_tien_trinh_master.Slave_Max = fg.Cols.Count
                 Write_title_special(ws, titles, Tieu_de_chuc_danh1, Tieu_de_chuc_danh2)
-                Dim ex_adr1, ex_adr2 As ExcelAddress
                 Dim ex_r As ExcelRange
                 Dim R_start As ExcelRange
                 index = 0
                 ' index counts only visible columns, so hidden grid columns leave no gap in the
                 ' sheet. Excel column = index + start_col.
                 For col = 0 To fg.Cols.Count - 1
-                    If CType(fg.Cols.Item(col), C1.Win.C1FlexGrid.RowCol).Visible Then
-                        ws.Column(index + start_col).Width = CInt(CType(fg.Cols.Item(col).WidthDisplay, Single) * wid_rate1)
-                        If CType(fg.Cols.Item(col), C1.Win.C1FlexGrid.RowCol).TextAlign = C1.Win.C1FlexGrid.TextAlignEnum.CenterCenter Then
+                    If fg.Cols.Item(col).Visible Then
+                        ws.Column(index + start_col).Width = CInt(fg.Cols.Item(col).WidthDisplay * wid_rate1)
+                        If fg.Cols.Item(col).TextAlign = C1.Win.C1FlexGrid.TextAlignEnum.CenterCenter Then
                             ws.Column(index + start_col).Style.HorizontalAlignment = ExcelHorizontalAlignment.Center
                         End If
                         For r = 0 To fg.Rows.Fixed - 1
@@ -247,7 +240,7 @@ Public Class ExportToExcel
                 For r = 0 To fg.Rows.Fixed - 1
                     c = 0
                     For k = 0 To fg.Cols.Count - 1
-                        If CType(fg.Cols.Item(k), C1.Win.C1FlexGrid.RowCol).Visible Then
+                        If fg.Cols.Item(k).Visible Then
                             rg_tempt = fg.GetMergedRange(r, k)
                             len1 = rg_tempt.RightCol - rg_tempt.LeftCol
                             If len1 > 0 Then
@@ -272,7 +265,7 @@ Public Class ExportToExcel
                 index = 0
                 c = 0
                 For col = 0 To fg.Cols.Count - 1
-                    If CType(fg.Cols.Item(col), C1.Win.C1FlexGrid.RowCol).Visible Then
+                    If fg.Cols.Item(col).Visible Then
                         ' Data rows follow straight after the fixed rows. Grid row r goes to Excel
                         ' row r + start_row.
                         For r = fg.Rows.Fixed To fg.Rows.Count - 1
@@ -309,7 +302,7 @@ Public Class ExportToExcel
                 For r = 0 To fg.Rows.Count - 1
                     c = 0
                     For k = 0 To fg.Cols.Count - 1
-                        If CType(fg.Cols.Item(k), C1.Win.C1FlexGrid.RowCol).Visible Then
+                        If fg.Cols.Item(k).Visible Then
                             rg_tempt = fg.GetMergedRange(r, k)
                             len1 = rg_tempt.RightCol - rg_tempt.LeftCol
                             If len1 > 0 Then
@@ -407,10 +400,7 @@ Public Class ExportToExcel
 
                 Dim index As Integer
                 Dim r As Integer
-                Dim j As Integer
                 Dim col As Integer
-                Dim k_title As Integer
-                Dim rowNumber As Integer
                 Dim ws As ExcelWorksheet = excelPack.Workbook.Worksheets.Add(grdVieew.Name)
                 Dim fr_tien_trinh_master As frmTrangThai = New frmTrangThai
                 fr_tien_trinh_master.Master_Max = grdVieew.Rows.Count
@@ -420,7 +410,6 @@ Public Class ExportToExcel
                 If ExportField = True Then
                     start_row = start_row + 1
                 End If
-                Dim TempVariable As Type
 
                 Dim ex_r As ExcelRange
                 index = 0
@@ -430,7 +419,6 @@ Public Class ExportToExcel
                     If grdVieew.Columns(col).GetType().ToString <> "System.Windows.Forms.DataGridViewImageColumn" And grdVieew.Columns(col).Name.ToString <> "Chon" Then
                         If grdVieew.Columns(col).Visible = True Then
                             ws.Column(index + start_col).Width = grdVieew.Columns(col).Width * wid_rate
-                            Dim shtColumns As ExcelColumn = ws.Column(index + start_col)
                             ex_r = ws.Cells(start_row, index + start_col)
                             ex_r.Value = grdVieew.Columns(col).HeaderText
                             If ExportField = True Then
@@ -471,9 +459,7 @@ Public Class ExportToExcel
 
 
                                     If Not grdVieew.Columns(col).ValueType Is Nothing Then
-                                        TempVariable = grdVieew.Columns(col).ValueType
-
-                                        Select Case TempVariable.Name
+                                        Select Case grdVieew.Columns(col).ValueType.Name
                                             Case "DateTime"
                                                 ex_r.Style.Numberformat.Format = "dd/MM/yyyy"
                                             Case "Int", "Int32", "Decimal", "Double", "Single"

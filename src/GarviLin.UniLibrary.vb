@@ -205,21 +205,19 @@ Public Class PushNotification
 
     Public Sub SendEmailToUser(ByVal Fullname As String, ByVal Email As String, ByVal UserName As String, ByVal PassWord As String)
         Dim Body As String
-        Dim objpn As PushNotification = Me
         Dim Subject As String = "Cấp tài khoản sử dụng phần mềm Quản lý đào tạo UniSoft"
 
         Body = "Chào A/C " + Fullname + " <br>"
         Body += "Tài khoản sử dụng phần mềm là Tên đăng nhập: " + UserName + " Mật khẩu: " + PassWord + " <br>"
         Body += "Anh/Chị hãy đăng nhập vào phần mềm và tiến hành đổi mật khẩu mới. <br>"
         Body += "Xin Trân trọng cảm ơn !"
-        objpn.SendEmail("admin@mail.example", Email, Subject, Body)
+        SendEmail("admin@mail.example", Email, Subject, Body)
     End Sub
 
 
     Public Function postDataSendNotification(ByVal url As String, ByVal dictData As List(Of NotificationModel)) As Boolean
         Dim webClient As WebClient = New WebClient
         Dim byData As Byte()
-        Dim byRemoteInfo As Byte()
         Dim uri As New Uri(url & "/Push/SendNotification")
         Dim token = ""
         token = getToken(url)
@@ -256,7 +254,6 @@ Public Class PushNotification
     Public Function postDataSendTinNhan(ByVal url As String, ByVal dictData As List(Of Message)) As Boolean
         Dim webClient As WebClient = New WebClient
         Dim byData As Byte()
-        Dim byRemoteInfo As Byte()
         Dim uri As New Uri(url & "/TinNhan/SendMany")
         Dim token = ""
         token = getToken(url)
@@ -361,7 +358,7 @@ Public Class PushNotification
             smtp.Credentials = New NetworkCredential(mMail_server_username, mMail_server_password)
         Else
             smtp.Host = "smtp.gmail.com"
-            smtp.Port = CInt("587")
+            smtp.Port = 587
             smtp.Credentials = New NetworkCredential("admin@mail.example", "YOUR_SMTP_PASSWORD")
         End If
         Try

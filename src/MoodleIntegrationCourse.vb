@@ -9,7 +9,6 @@ Public Class MoodleIntegrationCourse
 #Region "Course"
     Public Function core_course_get_categories(ByVal urlHost As String, ByVal Token As String) As DataTable
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_get_categories&wstoken={0}&moodlewsrestformat=json", Token)
         Try
             With WR
@@ -31,7 +30,6 @@ Public Class MoodleIntegrationCourse
     End Function
     Public Function core_course_create_categories(ByVal urlHost As String, ByVal Token As String, ByVal shortname As String, ByVal fullname As String, ByVal categoryid As Integer, ByVal startdate As DateTime, ByVal enddate As DateTime) As DataTable
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         ' startdate and enddate are sent as whole seconds since 1970-01-01, as Moodle takes them.
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_courses&wstoken={0}&moodlewsrestformat=json&courses[0][shortname]={1}&courses[0][fullname]={2}&courses[0][categoryid]={3}&courses[0][startdate]={4}&courses[0][enddate]={5}", Token, MoodleIntegrationUser.EncodeQueryValue(shortname), MoodleIntegrationUser.EncodeQueryValue(fullname), categoryid, CLng((startdate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds), CLng((enddate - New DateTime(1970, 1, 1, 0, 0, 0)).TotalSeconds))
         Try
@@ -53,7 +51,6 @@ Public Class MoodleIntegrationCourse
     ''' </summary>
     Public Function core_course_delete_courses(ByVal urlHost As String, ByVal Token As String, ByVal courseids As Integer) As String
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_delete_courses&wstoken={0}&moodlewsrestformat=json&courseids[0]={1}", Token, courseids)
         Try
             With WR
@@ -69,7 +66,6 @@ Public Class MoodleIntegrationCourse
     End Function
     Public Function core_course_create_courses(ByVal urlHost As String, ByVal Token As String, ByVal name As String, ByVal parent As Integer) As DataTable
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_create_categories&wstoken={0}&moodlewsrestformat=json&categories[0][name]={1}&categories[0][parent]={2}", Token, MoodleIntegrationUser.EncodeQueryValue(name), parent)
         Try
             With WR
@@ -87,7 +83,6 @@ Public Class MoodleIntegrationCourse
     End Function
     Public Function core_course_get_courses_by_field(ByVal urlHost As String, ByVal Token As String, ByVal id As String) As DataTable
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_course_get_courses_by_field&wstoken={0}&moodlewsrestformat=json&field=category&value={1}", Token, id)
         Try
             With WR
@@ -128,7 +123,6 @@ Public Class MoodleIntegrationCourse
     ''' </summary>
     Public Function enrol_manual_enrol_users(ByVal urlHost As String, ByVal Token As String, ByVal roleid As Integer, ByVal userid As Integer, ByVal courseid As Integer) As String
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=enrol_manual_enrol_users&moodlewsrestformat=json&wstoken={0}&enrolments[0][roleid]={1}&enrolments[0][userid]={2}&enrolments[0][courseid]={3}", Token, roleid, userid, courseid)
         Try
             With WR
@@ -144,7 +138,6 @@ Public Class MoodleIntegrationCourse
     End Function
     Public Function enrol_manual_unenrol_users(ByVal urlHost As String, ByVal Token As String, ByVal roleid As Integer, ByVal userid As Integer, ByVal courseid As Integer) As String
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=enrol_manual_unenrol_users&moodlewsrestformat=json&wstoken={0}&enrolments[0][roleid]={1}&enrolments[0][userid]={2}&enrolments[0][courseid]={3}", Token, roleid, userid, courseid)
         Try
             With WR
@@ -193,7 +186,6 @@ Public Class MoodleIntegrationReport
     ''' </summary>
     Public Function gradereport_user_get_grade_items(ByVal urlHost As String, ByVal Token As String, ByVal courseid As String, ByRef dtSinhVien As DataTable, ByRef DiemTP As List(Of Gradeitems)) As DataTable
         Dim WR As New System.Net.WebClient
-        Dim strUSer As User = New User
         Dim strURL As String = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=gradereport_user_get_grade_items&wstoken={0}&moodlewsrestformat=json&courseid={1}", Token, courseid)
         Try
             ' Without an ID column no request is sent and the table comes back with no grade

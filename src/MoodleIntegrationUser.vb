@@ -22,8 +22,7 @@ Public Class MoodleIntegrationUser
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_user_create_users&wstoken={0}&moodlewsrestformat=json&users[0][createpassword]=0&users[0][username]={1}&users[0][password]={2}&users[0][firstname]={3}&users[0][lastname]={4}&users[0][email]={5}&users[0][department]={6}&users[0][idnumber]={7}&users[0][auth]=manual", EncodeQueryValue(Token), EncodeQueryValue(u.username.ToLower), EncodeQueryValue(u.password), EncodeQueryValue(u.firstname), EncodeQueryValue(u.lastname), EncodeQueryValue(u.email), EncodeQueryValue(u.department), EncodeQueryValue(u.idnumber))
         Try
 
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
 
             ' The body is only the JSON text "" (two quote bytes); every parameter travels in the
             ' query string.
@@ -58,11 +57,9 @@ Public Class MoodleIntegrationUser
     Public Function core_user_get_users_by_field(urlHost As String, Token As String, idnumber As String) As DataTable
         Dim UrlUser As String
         Dim client As New WebClient()
-        Dim result As User = New User()
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_user_get_users_by_field&wstoken={0}&moodlewsrestformat=json&field=idnumber&values[0]={1}", EncodeQueryValue(Token), EncodeQueryValue(idnumber))
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim DataResult As Byte()
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
@@ -89,12 +86,10 @@ Public Class MoodleIntegrationUser
     Public Function core_user_delete_users(urlHost As String, Token As String, userid As Integer) As String
         Dim UrlUser As String
         Dim client As New WebClient()
-        Dim result As User = New User()
         ' userid is an Integer, so it formats as plain digits and needs no escaping.
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_user_delete_users&moodlewsrestformat=json&wstoken={0}&userids[0]={1}", EncodeQueryValue(Token), userid)
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim DataResult As Byte()
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
@@ -112,8 +107,7 @@ Public Class MoodleIntegrationUser
         ' vary between calls.
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_role_assign_roles&moodlewsrestformat=json&wstoken={0}&assignments[0][roleid]={1}&assignments[0][userid]={2}&assignments[0][contextlevel]=system&assignments[0][instanceid]=0", EncodeQueryValue(Token), roleid, userid)
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim DataResult As Byte()
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
@@ -139,13 +133,11 @@ Public Class MoodleIntegrationUser
     Public Function core_cohort_create_cohorts(urlHost As String, Token As String, idnumber As String, name As String, description As String) As String
         Dim UrlUser As String
         Dim client As New WebClient()
-        Dim result As User = New User()
         ' The cohort is created at system level with a fixed category value of 0. Only idnumber,
         ' name and description come from the caller.
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_cohort_create_cohorts&moodlewsrestformat=json&wstoken={0}&cohorts[0][idnumber]={1}&cohorts[0][name]={2}&cohorts[0][description]={3}&cohorts[0][categorytype][type]=system&cohorts[0][categorytype][value]=0", EncodeQueryValue(Token), EncodeQueryValue(idnumber), EncodeQueryValue(name), EncodeQueryValue(description))
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim DataResult As Byte()
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
@@ -162,11 +154,9 @@ Public Class MoodleIntegrationUser
     Public Function core_cohort_add_cohort_members(urlHost As String, Token As String, idnumber As String, username As String) As String
         Dim UrlUser As String
         Dim client As New WebClient()
-        Dim result As User = New User()
         UrlUser = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_cohort_add_cohort_members&moodlewsrestformat=json&wstoken={0}&members[0][cohorttype][type]=idnumber&members[0][cohorttype][value]={1}&members[0][usertype][type]=username&members[0][usertype][value]={2}", EncodeQueryValue(Token), EncodeQueryValue(idnumber), EncodeQueryValue(username))
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim DataResult As Byte()
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
@@ -185,8 +175,7 @@ Public Class MoodleIntegrationUser
         Dim client As New WebClient()
         Url = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_user_get_users_by_field&wstoken={0}&values[0]={1}&field=username&moodlewsrestformat=json", EncodeQueryValue(Token), EncodeQueryValue(UserName.ToLower))
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             Dim DataResult As Byte()
             DataResult = client.UploadData(Url, "post", dataToUpload)
@@ -212,8 +201,7 @@ Public Class MoodleIntegrationUser
         Dim client As New WebClient()
         Url = String.Format(urlHost & "/webservice/rest/server.php?wsfunction=core_user_get_users_by_field&wstoken={0}&values[0]={1}&field=username&moodlewsrestformat=json", EncodeQueryValue(Token), EncodeQueryValue(UserName.ToLower))
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/json"
+            client.Headers("content-type") = "application/json"
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject("", Formatting.Indented))
             Dim DataResult As Byte()
             DataResult = client.UploadData(Url, "post", dataToUpload)
@@ -237,8 +225,7 @@ Public Class MoodleIntegrationUser
         Dim client As New WebClient()
         url = urlHost & "/login/token.php?service=moodle_mobile_app&moodlewsrestformat=json"
         Try
-            Dim hdr As System.Collections.Specialized.NameValueCollection = client.Headers
-            hdr("content-type") = "application/x-www-form-urlencoded"
+            client.Headers("content-type") = "application/x-www-form-urlencoded"
             ' The user name and password travel in the form body, not in the logged URL.
             Dim dataToUpload As Byte() = System.Text.Encoding.UTF8.GetBytes(String.Format("username={0}&password={1}", EncodeQueryValue(UserName), EncodeQueryValue(password)))
             Dim DataResult As Byte()
