@@ -274,14 +274,14 @@ Public Class ExportToExcel
                                 ex_r.Value = ""
                             Else
 
-                                Dim ValueType As Object = fg.Item(r, col)
-                                ex_r.Value = ValueType
+                                Dim cellValue As Object = fg.Item(r, col)
+                                ex_r.Value = cellValue
                                 ex_r.Style.WrapText = True
                                 ' The format depends on the runtime type. Integers get thousands
                                 ' separators, dates get day/month/year, and strings get "@" so
                                 ' Excel keeps digit strings as text. Other types keep the default
                                 ' format.
-                                Select Case ValueType.GetType.FullName
+                                Select Case cellValue.GetType.FullName
                                     Case "System.Int64", "System.Int32"
                                         ex_r.Style.Numberformat.Format = "#,##0"
                                     Case "System.DateTime"

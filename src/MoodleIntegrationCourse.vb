@@ -200,14 +200,14 @@ Public Class MoodleIntegrationReport
                     Dim jsonSetting As JsonSerializerSettings = New JsonSerializerSettings With {.DefaultValueHandling = DefaultValueHandling.Ignore, .NullValueHandling = NullValueHandling.Ignore, .MissingMemberHandling = MissingMemberHandling.Ignore}
                     Dim o As JObject = JObject.Parse(strResponse)
                     Dim ss As String = o.ToString
-                    Dim objSON = JsonConvert.DeserializeObject(Of ListUsergrades)(ss)
+                    Dim grades = JsonConvert.DeserializeObject(Of ListUsergrades)(ss)
                     ' The DiemTP columns come only from the first user's grade items. If a later
                     ' user has a manual item id that is not among them, the assignment throws and
                     ' the method returns Nothing, the table left partly filled.
-                    If objSON.usergrades.Count > 0 Then
+                    If grades.usergrades.Count > 0 Then
                         ' DiemTP is ByRef and gets the first user's items. When usergrades is
                         ' empty, the caller's list is left as passed and no columns are added.
-                        DiemTP = objSON.usergrades(0).gradeitems
+                        DiemTP = grades.usergrades(0).gradeitems
                         For Each m As Gradeitems In DiemTP
                             If m.itemtype = "manual" Then
                                 ' One Double column per manual item, named from its id: item id 12
@@ -218,7 +218,7 @@ Public Class MoodleIntegrationReport
                         Next
                         dtSinhVien.Columns.Add("TongDiem", GetType(Double))
                     End If
-                    For Each m As Usergrades In objSON.usergrades
+                    For Each m As Usergrades In grades.usergrades
                         ' The filter matches the "ID" column because column names resolve
                         ' case-insensitively. Only the first matching row is written, and users
                         ' with no row are skipped.

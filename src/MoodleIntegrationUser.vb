@@ -34,10 +34,10 @@ Public Class MoodleIntegrationUser
             ' object. A JSON object reply, such as an error, fills the User members whose names
             ' match, including message.
             If StrResult.Contains("[") And StrResult.Contains("]") Then
-                Dim Msg1 As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
+                Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
                 ' An empty list leaves result as a new User, with id 0 and empty strings.
-                If Msg1.Count > 0 Then
-                    result = Msg1(0)
+                If users.Count > 0 Then
+                    result = users(0)
                 End If
             Else
                 Dim singleUser As User = JsonConvert.DeserializeObject(Of User)(StrResult)
@@ -113,9 +113,9 @@ Public Class MoodleIntegrationUser
             DataResult = client.UploadData(UrlUser, "post", dataToUpload)
             Dim StrResult As String = System.Text.Encoding.UTF8.GetString(DataResult)
             If StrResult.Contains("[") And StrResult.Contains("]") Then
-                Dim Msg1 As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
-                If Msg1.Count > 0 Then
-                    result = Msg1(0)
+                Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
+                If users.Count > 0 Then
+                    result = users(0)
                 End If
             Else
                 Dim singleUser As User = JsonConvert.DeserializeObject(Of User)(StrResult)
@@ -182,8 +182,8 @@ Public Class MoodleIntegrationUser
             Dim StrResult As String = System.Text.Encoding.UTF8.GetString(DataResult)
             ' A reply that is not a JSON array makes deserializing throw, which also ends in
             ' False.
-            Dim Msgs As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
-            If Msgs.Count > 0 Then
+            Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
+            If users.Count > 0 Then
                 Return True
             Else
                 Return False
@@ -206,9 +206,9 @@ Public Class MoodleIntegrationUser
             Dim DataResult As Byte()
             DataResult = client.UploadData(Url, "post", dataToUpload)
             Dim StrResult As String = System.Text.Encoding.UTF8.GetString(DataResult)
-            Dim Msgs As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
-            If Msgs.Count > 0 Then
-                Return Msgs(0).id
+            Dim users As List(Of User) = JsonConvert.DeserializeObject(Of List(Of User))(StrResult)
+            If users.Count > 0 Then
+                Return users(0).id
             Else
                 Return 0
             End If

@@ -28,8 +28,7 @@ Public Class Xls_title
     End Sub
     Public Property First() As String
         Get
-            ' Visual Basic names are case-insensitive, so _First is the field _first.
-            Return _First
+            Return _first
         End Get
 
         Set(ByVal value As String)
